@@ -1,0 +1,31 @@
+Public Class SettleTests
+    Private Shared ReadOnly Server As PcCharge = StartServer()
+
+    Private Shared Function StartServer() As PcCharge
+        Dim server As New PcCharge()
+        server.Start(0)
+        Return server
+    End Function
+
+    Private Shared Function Settle(merchant As String, ByRef response As String, ByRef shortResponse As String) As Boolean
+        Dim errorCode, longResponse As String
+        Return New ElriRia().Settle("PC Charge/FDC", "127.0.0.1", Server.Tls.Port, merchant, "", "", "CLERK1", response, errorCode, shortResponse, longResponse)
+    End Function
+
+    <Fact>
+    Public Sub Settle_GivesRisingSequenceNumbers()
+        Dim response, first, second As String
+        Assert.True(Settle("MERCHANT1", response, first))
+        Assert.Equal("Processed", response)
+        Assert.True(Settle("MERCHANT1", response, second))
+        Assert.Equal(CInt(first) + 1, CInt(second))
+    End Sub
+
+    <Fact>
+    Public Sub Settle_WithoutMerchant_IsDeclined()
+        Dim response, shortResponse As String
+        Assert.False(Settle("", response, shortResponse))
+        Assert.Equal("Declined", shortResponse)
+        Assert.Contains("No merchant number", response)
+    End Sub
+End Class
