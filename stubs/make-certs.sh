@@ -3,12 +3,13 @@
 # a small CA, and server certificates signed by it (CN=BRAMEVEX-Shift4 for the Shift4 gateway stand-in,
 # CN=PPCSignedByCA2 for the PC Charge stand-in, CN=localhost, O=Elavon for the Fusebox and terminal stand-ins),
 # each exported as PFX in the form that Mono reads; then trusts the CA for Mono (HttpPost checks the chain).
-# Running it again is harmless: what exists is kept.
+# Running it again is harmless: what exists is kept. A new CA gets a name of its own, so that one made by
+# an earlier checkout and trusted then does not stand in its way.
 set -e
 cd "$(dirname "$0")"
 mkdir -p certs
 cd certs
-[ -f ca.crt ] || openssl req -x509 -newkey rsa:2048 -nodes -keyout ca.key -out ca.crt -days 3650 -subj "/CN=ElriRia stand-in CA" 2>/dev/null
+[ -f ca.crt ] || openssl req -x509 -newkey rsa:2048 -nodes -keyout ca.key -out ca.crt -days 3650 -subj "/CN=ElriRia stand-in CA $(date +%Y%m%d%H%M%S)" 2>/dev/null
 server() {
   [ -f "$1.pfx" ] && return
   printf 'basicConstraints=CA:FALSE\n%s\n' "$3" > "$1.ext"

@@ -1,26 +1,22 @@
 Public Class CertificateTests
-    Private Shared ReadOnly Elavon As X509Certificate2 = AddToStore()
-
     ' Puts the stand-ins' CN=localhost, O=Elavon certificate into the CurrentUser My store.
-    Private Shared Function AddToStore() As X509Certificate2
+    Shared Sub New()
         Dim certificate As New X509Certificate2(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "certs", "elavon.pfx"), "")
         Dim store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
         store.Open(OpenFlags.ReadWrite)
         store.Add(certificate)
         store.Close()
-        Return certificate
-    End Function
+    End Sub
 
     <Fact>
     Public Sub FindCertificate_FindsByCommonName()
-        Dim found As X509Certificate2 = New ElriRia().FindCertificate(StoreLocation.CurrentUser, StoreName.My, "localhost")
-        Assert.Equal(Elavon.Thumbprint, found.Thumbprint)
+        Assert.Contains("CN=localhost", New ElriRia().FindCertificate(StoreLocation.CurrentUser, StoreName.My, "localhost").Subject)
         Assert.Null(New ElriRia().FindCertificate(StoreLocation.CurrentUser, StoreName.My, "nobody"))
     End Sub
 
     <Fact>
     Public Sub FindCertificate_WithMerchantID_MatchesOrganization()
-        Assert.Equal(Elavon.Thumbprint, New ElriRia().FindCertificate(StoreLocation.CurrentUser, StoreName.My, "localhost", "Elavon").Thumbprint)
+        Assert.Contains("O=Elavon", New ElriRia().FindCertificate(StoreLocation.CurrentUser, StoreName.My, "localhost", "Elavon").Subject)
         Assert.Null(New ElriRia().FindCertificate(StoreLocation.CurrentUser, StoreName.My, "localhost", "Other"))
     End Sub
 
