@@ -1,11 +1,9 @@
 Public Class ElavonTests
-    Private Shared ReadOnly Server As Fusebox = StartServer()
+    Private Shared ReadOnly Server As New Fusebox()
 
-    Private Shared Function StartServer() As Fusebox
-        Dim server As New Fusebox()
-        server.Start(0)
-        Return server
-    End Function
+    Shared Sub New()
+        Server.Start(0)
+    End Sub
 
     Private Shared Function Tokenize(c As TokenCall) As Boolean
         Return c.GetToken("Elavon/Fusebox", "https://localhost:" & Server.Tls.Port & "/", 0, "Elavon", "")

@@ -1,11 +1,9 @@
 Public Class SettleTests
-    Private Shared ReadOnly Server As PcCharge = StartServer()
+    Private Shared ReadOnly Server As New PcCharge()
 
-    Private Shared Function StartServer() As PcCharge
-        Dim server As New PcCharge()
-        server.Start(0)
-        Return server
-    End Function
+    Shared Sub New()
+        Server.Start(0)
+    End Sub
 
     Private Shared Function Settle(merchant As String, ByRef response As String, ByRef shortResponse As String) As Boolean
         Dim errorCode, longResponse As String

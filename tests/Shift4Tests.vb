@@ -1,12 +1,10 @@
 Public Class Shift4Tests
-    Private Shared ReadOnly Gateway As Shift4Gateway = StartGateway()
+    Private Shared ReadOnly Gateway As New Shift4Gateway()
     Private Const Visa As String = ";4111111111111111=2512101?"
 
-    Private Shared Function StartGateway() As Shift4Gateway
-        Dim gateway As New Shift4Gateway()
-        gateway.Start(0, 0)
-        Return gateway
-    End Function
+    Shared Sub New()
+        Gateway.Start(0, 0)
+    End Sub
 
     Private Shared Function AccessToken() As String
         Dim response, errorCode, shortResponse, longResponse, token As String

@@ -1,12 +1,10 @@
 Public Class SixCardTests
-    Private Shared ReadOnly Service As SixCard = StartService()
+    Private Shared ReadOnly Service As New SixCard()
 
     ' On the port that ElriRia's settings name.
-    Private Shared Function StartService() As SixCard
-        Dim service As New SixCard()
-        service.Start(17080)
-        Return service
-    End Function
+    Shared Sub New()
+        Service.Start(17080)
+    End Sub
 
     <Fact>
     Public Sub GetToken_SixCard_SwipedManualAndUat()

@@ -1,11 +1,9 @@
 Public Class TerminalTests
-    Private Shared ReadOnly Device As Terminal = StartTerminal()
+    Private Shared ReadOnly Device As New Terminal()
 
-    Private Shared Function StartTerminal() As Terminal
-        Dim terminal As New Terminal()
-        terminal.Start(0)
-        Return terminal
-    End Function
+    Shared Sub New()
+        Device.Start(0)
+    End Sub
 
     Private Shared Function CardRead(deviceID As Integer, terminalID As String, ByRef response As String, ByRef track1 As String, ByRef track2 As String) As Boolean
         Dim shortResponse, track3, token As String
