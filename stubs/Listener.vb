@@ -22,19 +22,11 @@ Public Class Listener
         End Get
     End Property
 
-    Public Sub [Stop]()
-        Server.Stop()
-    End Sub
-
     Private Sub AcceptAll()
-        Try
-            Do
-                Dim client As TcpClient = Server.AcceptTcpClient()
-                Call New Thread(Sub() Serve(client)) With {.IsBackground = True}.Start()
-            Loop
-        Catch ex As SocketException
-            ' stopped
-        End Try
+        Do
+            Dim client As TcpClient = Server.AcceptTcpClient()
+            Call New Thread(Sub() Serve(client)) With {.IsBackground = True}.Start()
+        Loop
     End Sub
 
     Private Sub Serve(client As TcpClient)

@@ -51,7 +51,8 @@ Public Class Shift4Gateway
 
     Private Function Answer(data As String, secure As Boolean) As String
         Dim invoice As String = Mid(data, 47, 10)
-        Select Case Mid(data, 3, 2)
+        Dim code As String = Mid(data, 3, 2)
+        Select Case code
             Case "CE"
                 Dim auth As String = Field(data, "095")
                 If auth Is Nothing OrElse auth.Length <= 51 OrElse auth.Substring(0, 51).Trim() = "" Then
@@ -65,11 +66,11 @@ Public Class Shift4Gateway
                 If access IsNot Nothing AndAlso Not AccessTokens.Contains(access) Then
                     Return Refuse(data, "009003", "BAD ACCESS TOKEN", "The access token is missing or was not issued here.")
                 End If
-                Dim card As String
+                Dim card As String = Field(data, "076")
                 If secure Then
                     card = data.Substring(56).Split(FS)(0)
-                ElseIf Field(data, "076") IsNot Nothing Then
-                    card = Mid(Field(data, "076"), 7)
+                ElseIf card IsNot Nothing Then
+                    card = Mid(card, 7)
                 Else
                     Dim f001 As String = Field(data, "001")
                     Dim i As Integer = f001.IndexOf(New String("0"c, 28) & Space(11))
@@ -79,14 +80,14 @@ Public Class Shift4Gateway
                 If number = "" Then Return Refuse(data, "009001", "NO CARD DATA", "The request holds no card number or track.")
                 If Not Luhn(number) Then Return Refuse(data, "009002", "INVALID CARD", "The card number fails the check digit test.")
                 Invoices.Add(invoice)
-                If Mid(data, 3, 2) = "CD" Then Return Header(data, False, "000000") & FS & "08616" & MakeToken("CD", number)
+                If code = "CD" Then Return Header(data, False, "000000") & FS & "08616" & MakeToken("CD", number)
                 Dim yymm As String = Expiry(card).PadRight(4, "0"c)
                 Return Header(data, False, "000000") & FS & "001" & "U " & "  " & yymm.Substring(2) & yymm.Substring(0, 2) & FS & "039" & MakeToken("E0", number)
             Case "08"
                 If Not Invoices.Remove(invoice) Then Return Refuse(data, "009005", "UNKNOWN INVOICE", "No transaction to void for invoice " & invoice & ".")
                 Return Header(data, False, "000000") & FS & "999" & "VOIDED".PadRight(16) & "Invoice " & invoice & " is void."
             Case Else
-                Return Refuse(data, "009007", "UNKNOWN FUNCTION", "Function code " & Mid(data, 3, 2) & " is not known here.")
+                Return Refuse(data, "009007", "UNKNOWN FUNCTION", "Function code " & code & " is not known here.")
         End Select
     End Function
 End Class

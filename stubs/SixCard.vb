@@ -13,22 +13,14 @@ Public Class SixCard
         Call New Thread(AddressOf ServeAll) With {.IsBackground = True}.Start()
     End Sub
 
-    Public Sub [Stop]()
-        Http.Close()
-    End Sub
-
     Private Sub ServeAll()
-        Try
-            Do
-                Dim context As HttpListenerContext = Http.GetContext()
-                Dim reply As Byte() = Encoding.UTF8.GetBytes(Answer(context.Request.Url.AbsolutePath, XElement.Load(context.Request.InputStream)).ToString())
-                context.Response.ContentType = "text/xml; charset=utf-8"
-                context.Response.OutputStream.Write(reply, 0, reply.Length)
-                context.Response.Close()
-            Loop
-        Catch ex As Exception When TypeOf ex Is HttpListenerException Or TypeOf ex Is ObjectDisposedException
-            ' stopped
-        End Try
+        Do
+            Dim context As HttpListenerContext = Http.GetContext()
+            Dim reply As Byte() = Encoding.UTF8.GetBytes(Answer(context.Request.Url.AbsolutePath, XElement.Load(context.Request.InputStream)).ToString())
+            context.Response.ContentType = "text/xml; charset=utf-8"
+            context.Response.OutputStream.Write(reply, 0, reply.Length)
+            context.Response.Close()
+        Loop
     End Sub
 
     Private Function Answer(service As String, envelope As XElement) As XElement
@@ -44,11 +36,12 @@ Public Class SixCard
         ElseIf name = "CreateTokenCardRead" Or name = "CreateToken" Then
             Dim card As String = If(name = "CreateToken", arg("cardNumber"), arg("trackData"))
             Dim expiry As String = If(name = "CreateToken", arg("expiryDate"), Cards.Expiry(card))
-            If Not Luhn(CardNumber(card)) Then
+            Dim number As String = CardNumber(card)
+            If Not Luhn(number) Then
                 code = 2
                 text = "Invalid card data."
             Else
-                token = MakeToken("SIX" & expiry, CardNumber(card))
+                token = MakeToken("SIX" & expiry, number)
                 SyncLock Tokens
                     Tokens(service & "/" & arg("referenceNumber")) = token
                 End SyncLock
