@@ -1830,7 +1830,7 @@ Public NotInheritable Class ElriRia
 
     Private Function ValidateServerCertificate(ByVal sender As Object, ByVal certificate As X509Certificate, ByVal chain As X509Chain, ByVal sslPolicyErrors As SslPolicyErrors) As Boolean
 
-        If certificate.Subject.Contains("PPCSignedByCA2") Or certificate.Subject.Contains("gateway1.payments.example") Then
+        If sslPolicyErrors = System.Net.Security.SslPolicyErrors.None And (certificate.Subject.Contains("PPCSignedByCA2") Or certificate.Subject.Contains("gateway1.payments.example")) Then
 
             Return True
         Else
@@ -1875,7 +1875,7 @@ Public NotInheritable Class ElriRia
 
         Try
 
-            If certificate.Subject.Contains("Elavon") And Date.Compare(Date.Parse(certificate.GetExpirationDateString), Now) > 0 Then
+            If sslPolicyErrors = System.Net.Security.SslPolicyErrors.None And certificate.Subject.Contains("Elavon") And Date.Compare(Date.Parse(certificate.GetExpirationDateString), Now) > 0 Then
                 Return True
             Else
                 Return False
@@ -1924,7 +1924,7 @@ Public NotInheritable Class ElriRia
 
         Try
 
-            If certificate.Subject.Contains("BRAMEVEX-Shift4") And Date.Compare(Date.Parse(certificate.GetExpirationDateString), Now) > 0 Then
+            If sslPolicyErrors = System.Net.Security.SslPolicyErrors.None And certificate.Subject.Contains("BRAMEVEX-Shift4") And Date.Compare(Date.Parse(certificate.GetExpirationDateString), Now) > 0 Then
                 Return True
             Else
                 Return False

@@ -13,10 +13,10 @@ Module Program
         Dim sixCard As New SixCard()
         sixCard.Start(17080)
         Console.WriteLine("Shift4 gateway, plain TCP: 127.0.0.1:" & gateway.Plain.Port)
-        Console.WriteLine("Shift4 gateway, TLS: 127.0.0.1:" & gateway.Tls.Port)
-        Console.WriteLine("PC Charge, TLS: 127.0.0.1:" & pcCharge.Tls.Port)
+        Console.WriteLine("Shift4 gateway, TLS: localhost:" & gateway.Tls.Port)
+        Console.WriteLine("PC Charge, TLS: localhost:" & pcCharge.Tls.Port)
         Console.WriteLine("Elavon Fusebox, HTTPS: https://localhost:" & fusebox.Tls.Port & "/")
-        Console.WriteLine("Elavon EMV terminal, TLS: 127.0.0.1:" & terminal.Tls.Port)
+        Console.WriteLine("Elavon EMV terminal, TLS: localhost:" & terminal.Tls.Port)
         Console.WriteLine("SIX Card token service, HTTP: 127.0.0.1:17080")
         For Each card As String In args
             terminal.Present(card)

@@ -7,7 +7,7 @@ Public Class SettleTests
 
     Private Shared Function Settle(merchant As String, ByRef response As String, ByRef shortResponse As String) As Boolean
         Dim errorCode, longResponse As String
-        Return New ElriRia().Settle("PC Charge/FDC", "127.0.0.1", Server.Tls.Port, merchant, "", "", "CLERK1", response, errorCode, shortResponse, longResponse)
+        Return New ElriRia().Settle("PC Charge/FDC", "localhost", Server.Tls.Port, merchant, "", "", "CLERK1", response, errorCode, shortResponse, longResponse)
     End Function
 
     <Fact>

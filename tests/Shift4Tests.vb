@@ -15,7 +15,7 @@ Public Class Shift4Tests
     ' The void message that a host program hands to AutoVoid: function 08 and the invoice at characters 47 to 56.
     Private Shared Function Void(program As String, invoice As String) As String
         Dim shortResponse, longResponse, voidResponse As String
-        Call New ElriRia().AutoVoid(program, "127.0.0.1", If(program = "Shift4", Gateway.Tls.Port, Gateway.Plain.Port), "$008" & "T1".PadRight(12) & "N" & New String("0"c, 29) & invoice.PadLeft(10, "0"c), shortResponse, longResponse, voidResponse)
+        Call New ElriRia().AutoVoid(program, "localhost", If(program = "Shift4", Gateway.Tls.Port, Gateway.Plain.Port), "$008" & "T1".PadRight(12) & "N" & New String("0"c, 29) & invoice.PadLeft(10, "0"c), shortResponse, longResponse, voidResponse)
         Return voidResponse
     End Function
 
@@ -36,7 +36,7 @@ Public Class Shift4Tests
     <Fact>
     Public Sub GetToken_Shift4_TokenizesCardNumberOverTls()
         Dim c As New TokenCall With {.Track = "M", .CardNumber = "5454545454545454", .Expiry = "1225"}
-        Assert.True(c.GetToken("Shift4/Shift4", "127.0.0.1", Gateway.Tls.Port, "0000012345", "PASSWORD"), c.Response & c.ShortResponse)
+        Assert.True(c.GetToken("Shift4/Shift4", "localhost", Gateway.Tls.Port, "0000012345", "PASSWORD"), c.Response & c.ShortResponse)
         Assert.Equal(16, c.UniqueID.Length)
         Assert.EndsWith("5454", c.UniqueID)
     End Sub
@@ -52,7 +52,7 @@ Public Class Shift4Tests
     <Fact>
     Public Sub AutoVoid_VoidsAnInvoiceOnce_OverTlsAndPlain()
         Dim secure As New TokenCall With {.Track = "M", .CardNumber = "5454545454545454", .Invoice = "3001"}
-        Assert.True(secure.GetToken("Shift4/Shift4", "127.0.0.1", Gateway.Tls.Port, "0000012345", "PASSWORD"))
+        Assert.True(secure.GetToken("Shift4/Shift4", "localhost", Gateway.Tls.Port, "0000012345", "PASSWORD"))
         Assert.Equal("N", Mid(Void("Shift4", "3001"), 18, 1))
         Dim plain As New TokenCall With {.Track = Visa, .Invoice = "3002"}
         Assert.True(plain.GetToken("Shift4P2PE/Shift4", "127.0.0.1", Gateway.Plain.Port, "", "", accessToken:=AccessToken()))

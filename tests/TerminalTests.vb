@@ -7,7 +7,7 @@ Public Class TerminalTests
 
     Private Shared Function CardRead(deviceID As Integer, terminalID As String, ByRef response As String, ByRef track1 As String, ByRef track2 As String) As Boolean
         Dim shortResponse, track3, token As String
-        Return New ElriRia().CardRead("ElavonEMV/Elavon", "127.0.0.1", Device.Tls.Port, "", "", deviceID, terminalID, "CLERK1", "LOC1", "CHAIN1", response, shortResponse, track1, track2, track3, token)
+        Return New ElriRia().CardRead("ElavonEMV/Elavon", "localhost", Device.Tls.Port, "", "", deviceID, terminalID, "CLERK1", "LOC1", "CHAIN1", response, shortResponse, track1, track2, track3, token)
     End Function
 
     <Fact>
@@ -33,7 +33,7 @@ Public Class TerminalTests
         reading.Start()
         Thread.Sleep(1500)
         Dim errorCode, shortResponse, longResponse, token As String
-        Assert.True(New ElriRia().Cancel("ElavonEMV/Elavon", "127.0.0.1", Device.Tls.Port, "", "", 3, response, errorCode, shortResponse, longResponse, token))
+        Assert.True(New ElriRia().Cancel("ElavonEMV/Elavon", "localhost", Device.Tls.Port, "", "", 3, response, errorCode, shortResponse, longResponse, token))
         Assert.True(reading.Join(10000))
         Assert.False(result)
         Assert.Equal("Cancelled", response)
