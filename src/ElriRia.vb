@@ -277,11 +277,11 @@ Public NotInheritable Class ElriRia
                                                         Kill2 = Kill2 & "</XML_FILE>"
 
                                                         data = System.Text.Encoding.ASCII.GetBytes(Kill2)
-                                                        nwStream.Write(data, 0, data.Length)
+                                                        sslStream.Write(data, 0, data.Length)
                                                         iTime = 0
                                                         sResult = sResult & " - Sent X2"
 
-                                                        Do Until nwStream.DataAvailable Or iTime >= 10000
+                                                        Do Until sslStream.Read(messageData, 0, tcpConn.ReceiveBufferSize) <> 0 Or iTime >= 10000
                                                             Thread.Sleep(100)
                                                             iTime = iTime + 100
                                                         Loop

@@ -1,8 +1,11 @@
-' Stand-in for the PC Charge server that ElriRia's Settle talks to: one XML_FILE request and one reply a
-' connection, over TLS (certificate CN=PPCSignedByCA2). COMMAND 31 settles the batch of MERCH_NUM and
+' Stand-in for the PC Charge server that ElriRia's Settle talks to: XML_FILE requests, each answered,
+' on a connection, over TLS (certificate CN=PPCSignedByCA2). COMMAND 31 settles the batch of MERCH_NUM and
 ' PROCESSOR_ID and answers RESULT Processed with INTRN_SEQ_NUM, rising with each settlement of a merchant.
+' A USER_ID in use (left open by another session) is declined with "User in Use"; X1 and X2 are answered, and
+' X2 frees the user.
 Public Class PcCharge
     Private ReadOnly Sequence As New Dictionary(Of String, Integer)
+    Public ReadOnly InUse As New HashSet(Of String)
     Public Tls As Listener
 
     Public Sub Start(port As Integer)
@@ -21,7 +24,14 @@ Public Class PcCharge
         If request Is Nothing Then Return
         Dim merchant As String = Tag(request, "MERCH_NUM")
         Dim result As String
-        If Tag(request, "COMMAND") <> "31" Then
+        If Tag(request, "COMMAND") = "X1" Or Tag(request, "COMMAND") = "X2" Then
+            SyncLock Sequence
+                If Tag(request, "COMMAND") = "X2" Then InUse.Remove(Tag(request, "USER_ID"))
+            End SyncLock
+            result = "<RESULT>Accepted</RESULT>"
+        ElseIf InUse.Contains(Tag(request, "USER_ID")) Then
+            result = "<RESULT>Declined</RESULT><AUTH_CODE>User in Use</AUTH_CODE>"
+        ElseIf Tag(request, "COMMAND") <> "31" Then
             result = "<RESULT>Error</RESULT><AUTH_CODE>Unknown command " & Tag(request, "COMMAND") & "</AUTH_CODE>"
         ElseIf merchant = "" Then
             result = "<RESULT>Error</RESULT><AUTH_CODE>No merchant number</AUTH_CODE>"
@@ -32,5 +42,6 @@ Public Class PcCharge
             End SyncLock
         End If
         Listener.Send(stream, "<XML_FILE><XML_RESPONSE>" & result & "</XML_RESPONSE></XML_FILE>")
+        Serve(stream)
     End Sub
 End Class

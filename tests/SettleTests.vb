@@ -5,9 +5,9 @@ Public Class SettleTests
         Server.Start(0)
     End Sub
 
-    Private Shared Function Settle(merchant As String, ByRef response As String, ByRef shortResponse As String) As Boolean
+    Private Shared Function Settle(merchant As String, ByRef response As String, ByRef shortResponse As String, Optional clerk As String = "CLERK1") As Boolean
         Dim errorCode, longResponse As String
-        Return New ElriRia().Settle("PC Charge/FDC", "localhost", Server.Tls.Port, merchant, "", "", "CLERK1", response, errorCode, shortResponse, longResponse)
+        Return New ElriRia().Settle("PC Charge/FDC", "localhost", Server.Tls.Port, merchant, "", "", clerk, response, errorCode, shortResponse, longResponse)
     End Function
 
     <Fact>
@@ -17,6 +17,15 @@ Public Class SettleTests
         Assert.Equal("Processed", response)
         Assert.True(Settle("MERCHANT1", response, second))
         Assert.Equal(CInt(first) + 1, CInt(second))
+    End Sub
+
+    <Fact>
+    Public Sub Settle_WhenUserInUse_FreesItWithX1AndX2_ThenSettles()
+        Dim response, sequence As String
+        Server.InUse.Add("CLERK2")
+        Assert.True(Settle("MERCHANT2", response, sequence, "CLERK2"), response & sequence)
+        Assert.Equal("Processed", response)
+        Assert.Equal("1", sequence)
     End Sub
 
     <Fact>
