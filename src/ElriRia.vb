@@ -1651,7 +1651,8 @@ Public NotInheritable Class ElriRia
                                             Select Case iTrack
                                                 Case 1
                                                     sTrack1 = Split(sInfo, Chr(12))(0)
-                                                    sInfo = Split(sInfo, Chr(12))(1)
+                                                    sInfo = Split(sInfo, Chr(12), 2)(1)
+                                                    iTrack = 2
                                                 Case 2
                                                     sTrack2 = Split(sInfo, Chr(12))(0)
                                                     sInfo = String.Empty

@@ -16,6 +16,7 @@ Public Class TerminalTests
         Device.Present("%B4111111111111111^DOE/JOHN^2512101?|;4111111111111111=2512101?")
         Assert.True(CardRead(1, "TERM1", response, track1, track2))
         Assert.Equal("%B4111111111111111^DOE/JOHN^2512101?", track1)
+        Assert.Equal(";4111111111111111=2512101?", track2)
     End Sub
 
     <Fact>
