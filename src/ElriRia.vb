@@ -80,6 +80,7 @@ Public NotInheritable Class ElriRia
 
                                 sVoidResponse = readBuffer
                             End If
+                                AutoVoid = (Mid(readBuffer, 18, 1) = "N")  '17th char after STX is marker for failed/approved
                         Else
                             sShortResponse = sShortResponse & " problem with void - "
                             If Not sslStream.CanWrite Then
@@ -120,6 +121,7 @@ Public NotInheritable Class ElriRia
 
                             sVoidResponse = readBuffer
                         End If
+                            AutoVoid = (Mid(readBuffer, 18, 1) = "N")  '17th char after STX is marker for failed/approved
                     Else
                         sShortResponse = sShortResponse & " problem with void - "
                         If Not nwStream.CanWrite Then

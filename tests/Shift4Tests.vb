@@ -13,10 +13,9 @@ Public Class Shift4Tests
     End Function
 
     ' The void message that a host program hands to AutoVoid: function 08 and the invoice at characters 47 to 56.
-    Private Shared Function Void(program As String, invoice As String) As String
-        Dim shortResponse, longResponse, voidResponse As String
-        Call New ElriRia().AutoVoid(program, "localhost", If(program = "Shift4", Gateway.Tls.Port, Gateway.Plain.Port), "$008" & "T1".PadRight(12) & "N" & New String("0"c, 29) & invoice.PadLeft(10, "0"c), shortResponse, longResponse, voidResponse)
-        Return voidResponse
+    Private Shared Function Void(program As String, invoice As String, ByRef voidResponse As String) As Boolean
+        Dim shortResponse, longResponse As String
+        Return New ElriRia().AutoVoid(program, "localhost", If(program = "Shift4", Gateway.Tls.Port, Gateway.Plain.Port), "$008" & "T1".PadRight(12) & "N" & New String("0"c, 29) & invoice.PadLeft(10, "0"c), shortResponse, longResponse, voidResponse)
     End Function
 
     <Fact>
@@ -53,10 +52,13 @@ Public Class Shift4Tests
     Public Sub AutoVoid_VoidsAnInvoiceOnce_OverTlsAndPlain()
         Dim secure As New TokenCall With {.Track = "M", .CardNumber = "5454545454545454", .Invoice = "3001"}
         Assert.True(secure.GetToken("Shift4/Shift4", "localhost", Gateway.Tls.Port, "0000012345", "PASSWORD"))
-        Assert.Equal("N", Mid(Void("Shift4", "3001"), 18, 1))
+        Dim reply As String
+        Assert.True(Void("Shift4", "3001", reply))
+        Assert.Equal("N", Mid(reply, 18, 1))
         Dim plain As New TokenCall With {.Track = Visa, .Invoice = "3002"}
         Assert.True(plain.GetToken("Shift4P2PE/Shift4", "127.0.0.1", Gateway.Plain.Port, "", "", accessToken:=AccessToken()))
-        Assert.Equal("N", Mid(Void("Shift4P2PE", "3002"), 18, 1))
+        Assert.True(Void("Shift4P2PE", "3002", reply))
+        Assert.Equal("N", Mid(reply, 18, 1))
     End Sub
 
     <Fact>
@@ -73,7 +75,8 @@ Public Class Shift4Tests
             Assert.Equal("009003", c.ErrorCode)
         Next
 
-        Dim reply As String = Void("Shift4P2PE", "9999")
+        Dim reply As String
+        Assert.False(Void("Shift4P2PE", "9999", reply))
         Assert.Equal("Y", Mid(reply, 18, 1))
         Assert.Equal("009005", Mid(reply, 19, 6))
     End Sub
