@@ -198,16 +198,16 @@ Public NotInheritable Class ElriRia
                             Dim CRLF As String = vbCrLf
                             sSocketInfo = "<XML_FILE xmlns=" & Chr(34) & "x-schema:.\dtd\stnd.xdr" & Chr(34) & ">" & CRLF
                             sSocketInfo = sSocketInfo & "    <XML_REQUEST>" & CRLF
-                            sSocketInfo = sSocketInfo & "        <USER_ID>" & sClerk & "</USER_ID>" & CRLF
+                            sSocketInfo = sSocketInfo & "        <USER_ID>" & System.Security.SecurityElement.Escape(sClerk) & "</USER_ID>" & CRLF
                             If sAPISerialNumber <> String.Empty Then
-                                sSocketInfo = sSocketInfo & "        <CASHIER_NAME>" & sAPISerialNumber & "</CASHIER_NAME>" & CRLF
+                                sSocketInfo = sSocketInfo & "        <CASHIER_NAME>" & System.Security.SecurityElement.Escape(sAPISerialNumber) & "</CASHIER_NAME>" & CRLF
                             End If
                             If sAPIPassword <> String.Empty Then
-                                sSocketInfo = sSocketInfo & "        <PASSWORD>" & sAPIPassword & "</PASSWORD>" & CRLF
+                                sSocketInfo = sSocketInfo & "        <PASSWORD>" & System.Security.SecurityElement.Escape(sAPIPassword) & "</PASSWORD>" & CRLF
                             End If
                             sSocketInfo = sSocketInfo & "        <COMMAND>31</COMMAND>" & CRLF
-                            sSocketInfo = sSocketInfo & "        <PROCESSOR_ID>" & sProcessorToUse & "</PROCESSOR_ID>" & CRLF
-                            sSocketInfo = sSocketInfo & "        <MERCH_NUM>" & sMerchantID & "</MERCH_NUM>" & CRLF
+                            sSocketInfo = sSocketInfo & "        <PROCESSOR_ID>" & System.Security.SecurityElement.Escape(sProcessorToUse) & "</PROCESSOR_ID>" & CRLF
+                            sSocketInfo = sSocketInfo & "        <MERCH_NUM>" & System.Security.SecurityElement.Escape(sMerchantID) & "</MERCH_NUM>" & CRLF
                             sSocketInfo = sSocketInfo & "        <TXN_TIMEOUT>600</TXN_TIMEOUT>" & CRLF
                             sSocketInfo = sSocketInfo & "    </XML_REQUEST>" & CRLF
                             sSocketInfo = sSocketInfo & "</XML_FILE>"
@@ -254,7 +254,7 @@ Public NotInheritable Class ElriRia
                                                     Dim Kill As String
                                                     Kill = "<XML_FILE xmlns=" & Chr(34) & "x-schema:.\dtd\stnd.xdr" & Chr(34) & ">" & CRLF
                                                     Kill = Kill & "    <XML_REQUEST>" & CRLF
-                                                    Kill = Kill & "        <USER_ID>" & sClerk & "</USER_ID>" & CRLF
+                                                    Kill = Kill & "        <USER_ID>" & System.Security.SecurityElement.Escape(sClerk) & "</USER_ID>" & CRLF
                                                     Kill = Kill & "        <COMMAND>X1</COMMAND>" & CRLF
                                                     Kill = Kill & "    </XML_REQUEST>" & CRLF
                                                     Kill = Kill & "</XML_FILE>"
@@ -273,7 +273,7 @@ Public NotInheritable Class ElriRia
                                                         Dim Kill2 As String
                                                         Kill2 = "<XML_FILE xmlns=" & Chr(34) & "x-schema:.\dtd\stnd.xdr" & Chr(34) & ">" & CRLF
                                                         Kill2 = Kill2 & "    <XML_REQUEST>" & CRLF
-                                                        Kill2 = Kill2 & "        <USER_ID>" & sClerk & "</USER_ID>" & CRLF
+                                                        Kill2 = Kill2 & "        <USER_ID>" & System.Security.SecurityElement.Escape(sClerk) & "</USER_ID>" & CRLF
                                                         Kill2 = Kill2 & "        <COMMAND>X2</COMMAND>" & CRLF
                                                         Kill2 = Kill2 & "    </XML_REQUEST>" & CRLF
                                                         Kill2 = Kill2 & "</XML_FILE>"
@@ -517,7 +517,7 @@ Public NotInheritable Class ElriRia
                             sDataString = sDataString & "<API_Field>" & CRLF
 
                             sDataString = sDataString & "<Field_Number>" & sFieldNumber & "</Field_Number>" & CRLF
-                            sDataString = sDataString & "<Field_Value>" & sFieldValue & "</Field_Value>" & CRLF
+                            sDataString = sDataString & "<Field_Value>" & System.Security.SecurityElement.Escape(sFieldValue) & "</Field_Value>" & CRLF
 
                             sDataString = sDataString & "</API_Field>" & CRLF
                         End If
