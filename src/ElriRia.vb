@@ -18,6 +18,7 @@ Public NotInheritable Class ElriRia
     Public sLastError As String
     Public _Timeout As Integer = 30000
     Public Shared sCancelDevices As Object = ""
+    Private Shared ReadOnly CancelLock As New Object
     Public sNoVoidCodes As String = "1001/9012/9018/9020/9023/9033/9489/9901/9902/9951/9957/9960/9961/9962/9964/9978/4003" 'responses for approved, duplicate transaction, and all of the invalid card info errors, plus generic error which is always an  unknown
     Public Function AutoVoid(ByVal sProcessorProgram As String, ByVal sHostIPAddress As String, ByVal iPortNumber As Integer, ByVal sVoidTransaction As String, ByRef sShortResponse As String, ByRef sLongResponse As String, ByRef sVoidResponse As String) As Boolean
 
@@ -79,8 +80,8 @@ Public NotInheritable Class ElriRia
                                 Dim readBuffer As String = Encoding.ASCII.GetString(messageData)
 
                                 sVoidResponse = readBuffer
-                            End If
                                 AutoVoid = (Mid(readBuffer, 18, 1) = "N")  '17th char after STX is marker for failed/approved
+                            End If
                         Else
                             sShortResponse = sShortResponse & " problem with void - "
                             If Not sslStream.CanWrite Then
@@ -120,8 +121,8 @@ Public NotInheritable Class ElriRia
                             Dim readBuffer As String = Encoding.ASCII.GetString(messageData)
 
                             sVoidResponse = readBuffer
-                        End If
                             AutoVoid = (Mid(readBuffer, 18, 1) = "N")  '17th char after STX is marker for failed/approved
+                        End If
                     Else
                         sShortResponse = sShortResponse & " problem with void - "
                         If Not nwStream.CanWrite Then
@@ -1549,7 +1550,9 @@ Public NotInheritable Class ElriRia
                         data = System.Text.Encoding.ASCII.GetBytes(elavonQueryField)
                         sslStream.Write(data, 0, data.Length)
                         Cancel = True
-                        sCancelDevices = sCancelDevices & "/" & iDeviceID.ToString() & "/"
+                        SyncLock CancelLock
+                            sCancelDevices = sCancelDevices & "/" & iDeviceID.ToString() & "/"
+                        End SyncLock
                     End If
                 Catch ex As Exception
                     sResponse = ex.Message
@@ -1602,6 +1605,9 @@ Public NotInheritable Class ElriRia
                 CardRead = False
             Case "ELAVONEMV"
                 Try
+                    SyncLock CancelLock 'a cancel sent while no card read was pending is stale
+                        sCancelDevices = sCancelDevices.Replace("/" & iDeviceID.ToString() & "/", "")
+                    End SyncLock
                     System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
                     Dim store As X509Store = New System.Security.Cryptography.X509Certificates.X509Store(StoreName.My, StoreLocation.LocalMachine)
 
@@ -1685,7 +1691,9 @@ Public NotInheritable Class ElriRia
                             System.Threading.Thread.Sleep(100)
                         End While
                         If sCancelDevices.Contains("/" & iDeviceID.ToString() & "/") Then
-                            sCancelDevices = Replace(sCancelDevices, "/" & iDeviceID.ToString() & "/", "")
+                            SyncLock CancelLock
+                                sCancelDevices = Replace(sCancelDevices, "/" & iDeviceID.ToString() & "/", "")
+                            End SyncLock
                             sResponse = "Cancelled"
                             CardRead = False
                         Else

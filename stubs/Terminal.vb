@@ -4,6 +4,7 @@
 Public Class Terminal
     Private ReadOnly Presented As New Queue(Of String)
     Private Cancels As Integer
+    Public Waiting As Integer   ' card reads waiting for a card
     Public Tls As Listener
 
     Public Sub Start(port As Integer)
@@ -39,9 +40,11 @@ Public Class Terminal
                 reply = "0001,24" & vbCrLf & "1003,208" & vbCrLf & "1010,No terminal ID (0109)" & vbCrLf
             Else
                 Dim cancelsBefore As Integer = Cancels
+                Waiting += 1
                 Do While Presented.Count = 0 And cancelsBefore = Cancels
                     Monitor.Wait(Presented)
                 Loop
+                Waiting -= 1
                 If cancelsBefore <> Cancels Then
                     reply = "0001,80" & vbCrLf & "1010,Cancelled" & vbCrLf
                 Else

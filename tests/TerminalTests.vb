@@ -30,11 +30,11 @@ Public Class TerminalTests
     Public Sub Cancel_EndsPendingCardRead()
         Dim result As Boolean = True
         Dim response, track1, track2 As String
-        Dim reading As New Thread(Sub() result = CardRead(3, "TERM1", response, track1, track2))
+        Dim reading As New Thread(Sub() result = CardRead(3, "TERM1", response, track1, track2)) With {.IsBackground = True}
         reading.Start()
-        Thread.Sleep(1500)
-        Dim errorCode, shortResponse, longResponse, token As String
-        Assert.True(New ElriRia().Cancel("ElavonEMV/Elavon", "localhost", Device.Tls.Port, "", "", 3, response, errorCode, shortResponse, longResponse, token))
+        Assert.True(SpinWait.SpinUntil(Function() Device.Waiting > 0, 20000))
+        Dim cancelResponse, errorCode, shortResponse, longResponse, token As String
+        Assert.True(New ElriRia().Cancel("ElavonEMV/Elavon", "localhost", Device.Tls.Port, "", "", 3, cancelResponse, errorCode, shortResponse, longResponse, token))
         Assert.True(reading.Join(10000))
         Assert.False(result)
         Assert.Equal("Cancelled", response)
