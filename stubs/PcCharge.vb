@@ -21,27 +21,27 @@ Public Class PcCharge
 
     Private Sub Serve(stream As Stream)
         Dim request As String = Listener.ReadTo(stream, "</XML_FILE>")
-        If request Is Nothing Then Return
-        Dim merchant As String = Tag(request, "MERCH_NUM")
-        Dim result As String
-        If Tag(request, "COMMAND") = "X1" Or Tag(request, "COMMAND") = "X2" Then
+        Do While request IsNot Nothing
+            Dim merchant As String = Tag(request, "MERCH_NUM")
+            Dim command As String = Tag(request, "COMMAND")
+            Dim result As String
             SyncLock Sequence
-                If Tag(request, "COMMAND") = "X2" Then InUse.Remove(Tag(request, "USER_ID"))
+                If command = "X1" Or command = "X2" Then
+                    If command = "X2" Then InUse.Remove(Tag(request, "USER_ID"))
+                    result = "<RESULT>Accepted</RESULT>"
+                ElseIf InUse.Contains(Tag(request, "USER_ID")) Then
+                    result = "<RESULT>Declined</RESULT><AUTH_CODE>User in Use</AUTH_CODE>"
+                ElseIf command <> "31" Then
+                    result = "<RESULT>Error</RESULT><AUTH_CODE>Unknown command " & command & "</AUTH_CODE>"
+                ElseIf merchant = "" Then
+                    result = "<RESULT>Error</RESULT><AUTH_CODE>No merchant number</AUTH_CODE>"
+                Else
+                    Sequence(merchant) = If(Sequence.ContainsKey(merchant), Sequence(merchant), 0) + 1
+                    result = "<RESULT>Processed</RESULT><AUTH_CODE>Batch of " & Tag(request, "PROCESSOR_ID") & " settled</AUTH_CODE><INTRN_SEQ_NUM>" & Sequence(merchant) & "</INTRN_SEQ_NUM>"
+                End If
             End SyncLock
-            result = "<RESULT>Accepted</RESULT>"
-        ElseIf InUse.Contains(Tag(request, "USER_ID")) Then
-            result = "<RESULT>Declined</RESULT><AUTH_CODE>User in Use</AUTH_CODE>"
-        ElseIf Tag(request, "COMMAND") <> "31" Then
-            result = "<RESULT>Error</RESULT><AUTH_CODE>Unknown command " & Tag(request, "COMMAND") & "</AUTH_CODE>"
-        ElseIf merchant = "" Then
-            result = "<RESULT>Error</RESULT><AUTH_CODE>No merchant number</AUTH_CODE>"
-        Else
-            SyncLock Sequence
-                Sequence(merchant) = If(Sequence.ContainsKey(merchant), Sequence(merchant), 0) + 1
-                result = "<RESULT>Processed</RESULT><AUTH_CODE>Batch of " & Tag(request, "PROCESSOR_ID") & " settled</AUTH_CODE><INTRN_SEQ_NUM>" & Sequence(merchant) & "</INTRN_SEQ_NUM>"
-            End SyncLock
-        End If
-        Listener.Send(stream, "<XML_FILE><XML_RESPONSE>" & result & "</XML_RESPONSE></XML_FILE>")
-        Serve(stream)
+            Listener.Send(stream, "<XML_FILE><XML_RESPONSE>" & result & "</XML_RESPONSE></XML_FILE>")
+            request = Listener.ReadTo(stream, "</XML_FILE>")
+        Loop
     End Sub
 End Class
