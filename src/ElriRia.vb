@@ -1762,12 +1762,10 @@ Public NotInheritable Class ElriRia
 
     End Function
     Private Function SearchFieldCode(ByVal elements As List(Of XElement), ByVal sSearchFieldNumber As String) As String
-        Dim fieldNumber As String = sSearchFieldNumber
-
         Dim results As IEnumerable(Of XElement) = elements.Where(
             Function(element)
-                Return (element.Elements("Field_Number").Value = fieldNumber)
-            End Function).[Select](Function(element) element)
+                Return (element.Elements("Field_Number").Value = sSearchFieldNumber)
+            End Function)
         Return results?.Elements("Field_Value")?.Value
     End Function
     Private Function ParseLMSResponse(ByVal sResponse As String, ByVal sSearch As String) As String
