@@ -384,17 +384,13 @@ Public NotInheritable Class ElriRia
         Dim sString5 As String
         Dim sString6 As String
         Dim sString7 As String
-        Dim sString8 As String
         Dim sAdditionalFields As String = ""
-        Dim sUnique As String
         Dim sStartTime As DateTime = Now
         Dim sEchoCardPresent As String = "B"
         Dim sProcessType As String = "C"
         Dim sDate As String
         Dim sTime As String
         Dim sStAX_SerialNumber As String
-        Dim sZIP As String
-        Dim Fields As Integer
         Dim nwStream As Net.Sockets.NetworkStream = Nothing
         Dim sslStream As SslStream = Nothing
         Dim iTime As Integer = 0
@@ -418,12 +414,6 @@ Public NotInheritable Class ElriRia
                 GetToken = False
             Case "Elavon"
                 Try
-
-                    Dim sElavonResult As String
-                    Dim iDataLength As Integer
-                    Dim sExpire As String
-                    Dim sElavonSequence As String
-                    Dim sBestGuessExpire As String
 
                     Select Case sCardPresent
                         Case "K"
@@ -574,13 +564,6 @@ Public NotInheritable Class ElriRia
                         sTrackInformation = ";" & sTrackInformation & "?"
                     End If
 
-                    Dim sTicket1 As String
-                    Dim sTicket2 As String
-                    Dim sTicket3 As String
-                    Dim sTicket4 As String
-                    Dim sTicket5 As String
-                    Dim sTicket6 As String
-                    Dim sTicket7 As String
                     Dim iSpace As Integer
 
                     sDate = Month(sStartTime).ToString("00") & sStartTime.Day.ToString("00") & Mid(Year(sStartTime).ToString("0000"), 3, 2)
@@ -1147,7 +1130,6 @@ Public NotInheritable Class ElriRia
         Dim sProcessorToUse As String = String.Empty
         Dim sCommand As String = "CE"
         Dim s As String
-        Dim sString1 As String
         Dim sString2 As String
         Dim sString3 As String
         Dim nwStream As Net.Sockets.NetworkStream = Nothing
@@ -1312,8 +1294,6 @@ Public NotInheritable Class ElriRia
         Dim sDate As String
         Dim sTime As String
         Dim sStAX_SerialNumber As String
-        Dim sZIP As String
-        Dim Fields As Integer
         Dim nwStream As Net.Sockets.NetworkStream = Nothing
         Dim iTime As Integer = 0
         Dim iTimeTotal As Integer = 0
@@ -1613,7 +1593,6 @@ Public NotInheritable Class ElriRia
 
                     tcpConn.Connect(sHostIPAddress, iPortNumber)
                     Dim elavonQueryField As String
-                    Dim elavonQueryReply As String
                     nwStream = tcpConn.GetStream()
                     sslStream = New SslStream(nwStream, False, New RemoteCertificateValidationCallback(AddressOf ValidateServerCertificateElavon), New LocalCertificateSelectionCallback(AddressOf GetLocalCertificateIngenico))
 
