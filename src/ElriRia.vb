@@ -29,7 +29,7 @@ Public NotInheritable Class ElriRia
         Dim CheckSumOut As Integer
         Dim CheckVoid As Integer
 
-        Dim OverrideCert = True
+        Dim Authenticated = True
 
 
         client.Connect(sHostIPAddress, iPortNumber)
@@ -54,12 +54,12 @@ Public NotInheritable Class ElriRia
                     Try
                         sslStream.AuthenticateAsClient(sHostIPAddress, store.Certificates, SslProtocols.Tls12, False)
                     Catch e As Exception
-                        OverrideCert = False
+                        Authenticated = False
                     End Try
 
 
                     'You are now ready to send and receive transactions
-                    If OverrideCert Then
+                    If Authenticated Then
                         If sslStream.CanWrite And sslStream.CanRead Then
                             Dim data() As Byte
 
@@ -161,7 +161,7 @@ Public NotInheritable Class ElriRia
         Dim sslStream As SslStream = Nothing
 
         Dim tcpConn As New TcpClient
-        Dim OverrideCert As Boolean = True
+        Dim Authenticated As Boolean = True
 
         'Check for special processor
         If sProcessor.Contains("/") Then
@@ -188,10 +188,10 @@ Public NotInheritable Class ElriRia
                     Try
                         sslStream.AuthenticateAsClient(sHostIPAddress)
                     Catch e As Exception
-                        OverrideCert = False
+                        Authenticated = False
                     End Try
 
-                    If OverrideCert Then
+                    If Authenticated Then
 
                         Do While sFinished <> "CHECKED" And Tries < 2    'try twice
                             Tries = Tries + 1
@@ -398,7 +398,7 @@ Public NotInheritable Class ElriRia
 
         Dim tcpConn As New TcpClient
         Dim iPos As Integer
-        Dim OverrideCert As Boolean = True
+        Dim Authenticated As Boolean = True
 
         'Check for special processor
         If sProcessor.Contains("/") Then
@@ -609,12 +609,12 @@ Public NotInheritable Class ElriRia
                     Try
                         sslStream.AuthenticateAsClient(sHostIPAddress, store.Certificates, SslProtocols.Tls12, False)
                     Catch e As Exception
-                        OverrideCert = False
+                        Authenticated = False
                     End Try
 
 
                     'You are now ready to send and receive transactions
-                    If OverrideCert Then
+                    If Authenticated Then
                         If sslStream.CanWrite And sslStream.CanRead Then
                             Dim loctries As Integer = 1
                             Dim GetGoing As Boolean = False
@@ -1484,7 +1484,7 @@ Public NotInheritable Class ElriRia
         Dim nwStream As Net.Sockets.NetworkStream = Nothing
         Dim sslStream As SslStream = Nothing
         Dim tcpConn As New TcpClient
-        Dim OverrideCert As Boolean = True
+        Dim Authenticated As Boolean = True
         Dim iPos As Integer
 
         'Check for special processor
@@ -1513,10 +1513,10 @@ Public NotInheritable Class ElriRia
                     Try
                         sslStream.AuthenticateAsClient(sHostIPAddress, store.Certificates, SslProtocols.Tls12, False)
                     Catch e As Exception
-                        OverrideCert = False
+                        Authenticated = False
                     End Try
 
-                    If OverrideCert AndAlso sslStream.CanRead And sslStream.CanWrite Then
+                    If Authenticated AndAlso sslStream.CanRead And sslStream.CanWrite Then
                         Dim CRLF As String = vbCrLf
                         Dim Quit As String
                         Quit = Chr(4)
@@ -1567,7 +1567,7 @@ Public NotInheritable Class ElriRia
         Dim nwStream As Net.Sockets.NetworkStream = Nothing
         Dim sslStream As SslStream = Nothing
         Dim tcpConn As New TcpClient
-        Dim OverrideCert As Boolean = True
+        Dim Authenticated As Boolean = True
         Dim iPos As Integer
 
         'Check for special processor
@@ -1599,10 +1599,10 @@ Public NotInheritable Class ElriRia
                     Try
                         sslStream.AuthenticateAsClient(sHostIPAddress, store.Certificates, SslProtocols.Tls12, False)
                     Catch e As Exception
-                        OverrideCert = False
+                        Authenticated = False
                     End Try
 
-                    If OverrideCert AndAlso sslStream.CanRead And sslStream.CanWrite Then
+                    If Authenticated AndAlso sslStream.CanRead And sslStream.CanWrite Then
                         Dim CRLF As String = vbCrLf
                         Dim Quit As String
                         Quit = Chr(4)
