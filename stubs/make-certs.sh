@@ -13,12 +13,12 @@ cd certs
 [ -f ca.crt ] || openssl req -x509 -newkey rsa:2048 -nodes -keyout ca.key -out ca.crt -days 3650 -subj "/CN=ElriRia stand-in CA $(date +%Y%m%d%H%M%S)" 2>/dev/null
 server() {
   [ -f "$1.pfx" ] && return
-  printf 'basicConstraints=CA:FALSE\n%s\n' "$3" > "$1.ext"
+  printf 'basicConstraints=CA:FALSE\nsubjectAltName=DNS:localhost,IP:127.0.0.1\n' > "$1.ext"
   openssl req -newkey rsa:2048 -nodes -keyout "$1.key" -out "$1.csr" -subj "$2" 2>/dev/null
   openssl x509 -req -in "$1.csr" -CA ca.crt -CAkey ca.key -CAcreateserial -days 825 -extfile "$1.ext" -out "$1.crt" 2>/dev/null
   openssl pkcs12 -export -in "$1.crt" -inkey "$1.key" -out "$1.pfx" -passout pass: -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1
 }
-server shift4 "/CN=BRAMEVEX-Shift4" "subjectAltName=DNS:localhost,IP:127.0.0.1"
-server pccharge "/CN=PPCSignedByCA2" "subjectAltName=DNS:localhost,IP:127.0.0.1"
-server elavon "/CN=localhost/O=Elavon" "subjectAltName=DNS:localhost,IP:127.0.0.1"
+server shift4 "/CN=BRAMEVEX-Shift4"
+server pccharge "/CN=PPCSignedByCA2"
+server elavon "/CN=localhost/O=Elavon"
 cert-sync --user ca.crt > /dev/null
